@@ -73,6 +73,7 @@ Public Class Dakapo
             Else
                 Select Case objXML.SelectSingleNode("Dakapo/Anfrage/@Typ").Value
                     Case "Download"
+                        SetStatusOK(objXML)
                         Select Case objXML.SelectSingleNode("Dakapo/Anfrage/Daten/@Typ").Value
                             Case "Benutzer"
                                 GetUser(objXML)
@@ -92,8 +93,6 @@ Public Class Dakapo
                             Case Else
                                 SetStatusERR(objXML)
                         End Select
-
-                        SetStatusOK(objXML)
                     Case "Upload"
                         Select Case objXML.SelectSingleNode("Dakapo/Anfrage/Daten/@Typ").Value
                             Case "Kartierbogen"
