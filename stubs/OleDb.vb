@@ -1,7 +1,6 @@
 ' Stand-in for the Jet OLE DB provider and the Access database: the few System.Data.OleDb members
 ' that Dakapo calls, handing the Jet SQL on to a SQLite file through Mono.Data.Sqlite.
 ' The connection string keeps its OleDb form (Provider=...;Data Source=<file>).
-Imports System.Collections.Generic
 Imports System.Data.Common
 Imports Mono.Data.Sqlite
 
@@ -47,11 +46,10 @@ Namespace System.Data.OleDb
     End Class
 
     Public Class OleDbParameter
-        Friend ReadOnly Name As String
         Friend ReadOnly Value As Object
 
+        ' The name is not needed: "?" is bound by position
         Public Sub New(ByVal strName As String, ByVal objValue As Object)
-            Name = strName
             Value = objValue
         End Sub
     End Class
