@@ -111,6 +111,7 @@ Public Class Dakapo
         Catch exp As Exception
             SaveXML(GetErrorXML(exp, "Transfer"), "Exception")
             SetStatusERR(objXML)
+            strReturn = objXML.OuterXml.ToString
         End Try
 
         Return strReturn
@@ -321,7 +322,6 @@ Public Class Dakapo
         Dim objCmd As OleDbCommand
         ' Verbindung herstellen
         Dim objConn As OleDbConnection = New OleDbConnection(mConnString)
-        objConn.Open()
         ' Ein DataReader ist schneller und verbraucht weniger Ressourcen
         Dim objRead As OleDbDataReader
         Dim objCmdTitle As OleDbCommand
@@ -348,6 +348,7 @@ Public Class Dakapo
         xmlNodeDatensatz = xmlKnoten.AppendChild(xmlElem)
 
         ' Den Titel abholen
+        objConn.Open()
         objCmdTitle = New OleDbCommand(strTitle, objConn)
         objReaderTitle = objCmdTitle.ExecuteReader()
 
@@ -866,7 +867,7 @@ Public Class Dakapo
             strPath = System.Configuration.ConfigurationSettings.AppSettings("SavePath")
         End If
 
-        strPath.TrimEnd()
+        strPath = strPath.TrimEnd()
         If Not strPath.EndsWith("\") Then strPath &= "\"
 
         strNow = Format(Now, "yyyy-MM-dd, HH-mm-ss")
@@ -895,7 +896,7 @@ Public Class Dakapo
             strPath = System.Configuration.ConfigurationSettings.AppSettings("SavePath")
         End If
 
-        strPath.TrimEnd()
+        strPath = strPath.TrimEnd()
         If Not strPath.EndsWith("\") Then strPath &= "\"
 
         strNow = Format(Now, "yyyy-MM-dd, HH-mm-ss")

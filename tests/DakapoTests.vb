@@ -91,6 +91,8 @@ Public Class DakapoTests
         Dim objXML As XmlDocument = Download("<Daten Typ=""Projektliste""/>", "<Benutzer Login=""anna"" Passwort=""falsch""/>")
         Assert.Equal("Fehlgeschlagen", Status(objXML))
         Assert.Empty(objXML.SelectNodes("//Antwort/*"))
+        ' With no <Benutzer> the check throws, and the answer still comes back
+        Assert.Equal("Fehlgeschlagen", Status(Download("<Daten Typ=""Projektliste""/>", "")))
     End Sub
 
     <Fact>
