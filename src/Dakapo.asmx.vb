@@ -914,17 +914,17 @@ Public Class Dakapo
         End Try
     End Sub
 
-    Private Function SetStatus(ByVal xmldoc As XmlDocument, ByVal strValue As String)
+    Private Sub SetStatus(ByVal xmldoc As XmlDocument, ByVal strValue As String)
         CType(xmldoc.SelectSingleNode("Dakapo/Antwort"), XmlElement).SetAttribute("Status", strValue)
-    End Function
+    End Sub
 
-    Private Function SetStatusERR(ByVal xmldoc As XmlDocument)
+    Private Sub SetStatusERR(ByVal xmldoc As XmlDocument)
         CType(xmldoc.SelectSingleNode("Dakapo/Antwort"), XmlElement).SetAttribute("Status", "Fehlgeschlagen")
-    End Function
+    End Sub
 
-    Private Function SetStatusOK(ByVal xmldoc As XmlDocument)
+    Private Sub SetStatusOK(ByVal xmldoc As XmlDocument)
         CType(xmldoc.SelectSingleNode("Dakapo/Antwort"), XmlElement).SetAttribute("Status", "Erfolgreich")
-    End Function
+    End Sub
 
     ' Quotes korrekt maskieren!
     Private Function SQLDataString(ByVal strText As String) As String
