@@ -107,11 +107,11 @@ Public Class Dakapo
 
             SaveXML(objXML, "Antwort", "OUT")
 
-            strReturn = objXML.OuterXml.ToString
+            strReturn = objXML.OuterXml
         Catch exp As Exception
             SaveXML(GetErrorXML(exp, "Transfer"), "Exception")
             SetStatusERR(objXML)
-            strReturn = objXML.OuterXml.ToString
+            strReturn = objXML.OuterXml
         End Try
 
         Return strReturn
@@ -136,19 +136,14 @@ Public Class Dakapo
         objRead.Close()
         objConn.Close()
 
-        If blnFound Then
-            Return True
-        Else
-            Return False
-        End If
+        Return blnFound
     End Function
 
     Private Sub CloneGruppe(ByVal xmldoc As XmlDocument)
         Dim xmlNodeDaten As XmlNode
-        Dim xmlNodeNew As XmlNode
 
         xmlNodeDaten = xmldoc.SelectSingleNode("Dakapo/Anfrage/Daten").CloneNode(True)
-        xmlNodeNew = xmldoc.SelectSingleNode("Dakapo/Antwort").AppendChild(xmlNodeDaten)
+        xmldoc.SelectSingleNode("Dakapo/Antwort").AppendChild(xmlNodeDaten)
     End Sub
 
     Private Sub GetArten(ByVal xmldoc As XmlDocument)
