@@ -194,7 +194,6 @@ Public Class Dakapo
             xmlNodeDaten = xmldoc.CreateElement("Datensatz")
         End While
 
-        objRead.Read()
         objRead.Close()
         objConn.Close()
     End Sub
@@ -264,7 +263,6 @@ Public Class Dakapo
             xmlNodeDaten = xmlDoc.CreateElement("Datensatz")
         End While
 
-        objRead.Read()
         objRead.Close()
         objConn.Close()
     End Sub
@@ -307,7 +305,6 @@ Public Class Dakapo
             xmlNodeDaten = xmlDoc.CreateElement("Datensatz")
         End While
 
-        objRead.Read()
         objRead.Close()
         objConn.Close()
     End Sub
@@ -366,7 +363,6 @@ Public Class Dakapo
             End If
         End While
 
-        objRead.Read()
         objRead.Close()
         objConn.Close()
     End Sub
@@ -413,7 +409,6 @@ Public Class Dakapo
             xmlNodeDaten = xmldoc.CreateElement("Datensatz")
         End While
 
-        objRead.Read()
         objRead.Close()
         objConn.Close()
     End Sub
@@ -465,7 +460,6 @@ Public Class Dakapo
             xmlNodeDaten = xmldoc.CreateElement("Datensatz")
         End While
 
-        objRead.Read()
         objRead.Close()
         objConn.Close()
     End Sub
@@ -507,7 +501,6 @@ Public Class Dakapo
             xmlNodeDaten = xmldoc.CreateElement("Datensatz")
         End While
 
-        objRead.Read()
         objRead.Close()
         objConn.Close()
     End Sub
@@ -560,7 +553,6 @@ Public Class Dakapo
             xmlNodeDaten = xmldoc.CreateElement("Datensatz")
         End While
 
-        objRead.Read()
         objRead.Close()
         objConn.Close()
     End Sub
@@ -607,7 +599,6 @@ Public Class Dakapo
             xmlNodeDaten = xmlDoc.CreateElement("Datensatz")
         End While
 
-        objRead.Read()
         objRead.Close()
         objConn.Close()
     End Sub
