@@ -619,7 +619,7 @@ Public Class Dakapo
         Dim strSQL As String
 
         Dim strAnzahl As String
-        Dim strArtID As String
+        Dim strArtName As String
         Dim strBemerkung As String
         Dim strBogenkopfNr As String
         Dim strBüro As String
@@ -735,13 +735,13 @@ Public Class Dakapo
                             strAnzahl = SQLNumber(xmlBeobachtung.GetAttribute("Anzahl"))
                             If xmlBeobachtung.GetAttribute("ArtID").Equals("-1") Then
                                 ' Der Name des fehlenden Wertes
-                                strArtID = "'[keine]'"
+                                strArtName = "'[keine]'"
                             Else
                                 ' Den Namen aus der ID ermitteln
                                 objCmd.CommandText = "SELECT [Artname (lat)] as ArtName FROM TE_Art WHERE (ArtID=" & SQLNumber(xmlBeobachtung.GetAttribute("ArtID")) & ")"
                                 objReader = objCmd.ExecuteReader()
                                 objReader.Read()
-                                strArtID = "'" & SQLDataString(CStr(objReader("ArtName"))) & "'"
+                                strArtName = "'" & SQLDataString(CStr(objReader("ArtName"))) & "'"
                                 objReader.Close()
                             End If
                             strBogenkopfNr = strLfdNr
@@ -754,7 +754,7 @@ Public Class Dakapo
                             ' Eintragen
                             strSQL = "INSERT INTO TR_Art_Beobachtungen"
                             strSQL += " (Bogenkopf_Nr, Büro, Originalprojekt, [Artname (lat)], Stadium, Verhalten, SE_Name, Anzahl)"
-                            strSQL += " VALUES(" & strBogenkopfNr & ", " & strBüro & ", " & strProjekt & ", " & strArtID & ", " & strStadium & ", " & strVerhalten & ", " & strSE & ", " & strAnzahl & ")"
+                            strSQL += " VALUES(" & strBogenkopfNr & ", " & strBüro & ", " & strProjekt & ", " & strArtName & ", " & strStadium & ", " & strVerhalten & ", " & strSE & ", " & strAnzahl & ")"
 
                             objCmd.CommandText = strSQL
                             objCmd.ExecuteNonQuery()
@@ -780,13 +780,13 @@ Public Class Dakapo
                             strAnzahl = SQLNumber(xmlBeobachtung.GetAttribute("Anzahl"))
                             If xmlBeobachtung.GetAttribute("ArtID").Equals("-1") Then
                                 ' Der Name des fehlenden Wertes
-                                strArtID = "'[keine]'"
+                                strArtName = "'[keine]'"
                             Else
                                 ' Den Namen aus der ID ermitteln
                                 objCmd.CommandText = "SELECT [Artname (lat)] as ArtName FROM TE_Art WHERE (ArtID=" & SQLNumber(xmlBeobachtung.GetAttribute("ArtID")) & ")"
                                 objReader = objCmd.ExecuteReader()
                                 objReader.Read()
-                                strArtID = "'" & SQLDataString(CStr(objReader("ArtName"))) & "'"
+                                strArtName = "'" & SQLDataString(CStr(objReader("ArtName"))) & "'"
                                 objReader.Close()
                             End If
                             strBüro = "'" & SQLDataString(objHash(Int32.Parse(xmlBeobachtung.GetAttribute("Mitarbeiter")))) & "'"
@@ -805,7 +805,7 @@ Public Class Dakapo
                             ' Eintragen
                             strSQL = "INSERT INTO Temp_Beobachtungen"
                             strSQL += " (Projekt_Nr, Gruppen_Name, SE_Name, Büro, Kartierer, Datum, Karte, Ort, Vorläufiger_Fundort, Vorläufiger_Beschreibung, [Artname (lat)], Stadium, Verhalten, Anzahl)"
-                            strSQL += " VALUES(" & strProjekt & ", " & strGruppenName & ", " & strSE & ", " & strBüro & ", " & strKartierer & ", " & strDatum & ", " & strKarte & ", " & strOrt & ", " & strVorFundort & ", " & strVorBeschreibung & ", " & strArtID & ", " & strStadium & ", " & strVerhalten & ", " & strAnzahl & ")"
+                            strSQL += " VALUES(" & strProjekt & ", " & strGruppenName & ", " & strSE & ", " & strBüro & ", " & strKartierer & ", " & strDatum & ", " & strKarte & ", " & strOrt & ", " & strVorFundort & ", " & strVorBeschreibung & ", " & strArtName & ", " & strStadium & ", " & strVerhalten & ", " & strAnzahl & ")"
 
                             objCmd.CommandText = strSQL
                             objCmd.ExecuteNonQuery()
